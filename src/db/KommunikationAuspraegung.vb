@@ -141,7 +141,7 @@ Public Class KommunikationAuspraegung
         myKey.Dispose()
 
         cpMainConnectionProvider = conn
-        Me.iKommunikationNr = lID
+        Me.iKommunikationAuspraegungNr = lID
         Me.daErstellt_am = Now
         Me.daMutiert_am = Now
         Me.iMutierer = Mitarbeiternr
