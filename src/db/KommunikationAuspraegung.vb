@@ -382,6 +382,8 @@ Public Class KommunikationAuspraegung
             lRow = lDs.Tables(0).Rows(0)
             lRow(4) = lbuffer
             lDa.Update(lDs, "Dokument")
+            ' The record in memory keeps the saved document, so a later Save_Data writes it again.
+            Me.blobDokument = lbuffer
 
         Catch ex As Exception
             'Fehler bei Save
