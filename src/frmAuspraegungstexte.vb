@@ -215,6 +215,9 @@ Public Class frmAuspraegungstexte
     Private Sub tsbtnprint_Click(sender As System.Object, e As System.EventArgs) Handles tsbtnprint.Click
         PrintDialog1.Document = PrintDocument1
         If PrintDialog1.ShowDialog = DialogResult.OK Then
+            ' Under Mono a preview leaves its own print controller on the document; printing
+            ' starts from the plain one so that the pages reach the printer.
+            PrintDocument1.PrintController = New System.Drawing.Printing.StandardPrintController()
             PrintDocument1.Print()
         End If
     End Sub
