@@ -110,6 +110,8 @@ Public Class DataTests
         z.iZielgruppeNr = 600 : z.sBezeichnung = "Lernende" : z.sBeschreibung = SqlString.Null : z.bAktiv = False
         Assert.True(z.Insert())
         z.bAktiv = True
+        ' Still open, as after a call that failed before CloseConnection: opening again works.
+        provider.OpenConnection()
         Assert.True(z.Update())
         provider.CloseConnection(True)
         Dim gelesen As New clsZielgruppe
