@@ -10,23 +10,16 @@ Module Program
             Console.Error.WriteLine("usage: mono SqlServer.exe <port> <database file> <sql file> [<sql file> ...]")
             Return 2
         End If
-        TdsSession.Trace = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") = "1"
         CultureInfo.DefaultThreadCurrentCulture = CultureInfo.InvariantCulture
         Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
-        Dim port As Integer = Integer.Parse(args(0), CultureInfo.InvariantCulture)
+        Dim port As Integer = Integer.Parse(args(0))
 
         ' The port first: a second instance on a busy port must not delete the first one's database.
         Dim listener As New TcpListener(IPAddress.Loopback, port)
-        Try
-            listener.Start()
-        Catch ex As SocketException
-            Console.Error.WriteLine("cannot listen on 127.0.0.1:" & port & ": " & ex.Message)
-            Return 1
-        End Try
+        listener.Start()
 
-        Dim engine As SqlEngine
+        Dim engine As New SqlEngine(args(1))
         Try
-            engine = New SqlEngine(args(1))
             For i As Integer = 2 To args.Length - 1
                 engine.LoadFile(args(i))
             Next
@@ -35,7 +28,7 @@ Module Program
             Return 1
         End Try
 
-        Console.WriteLine("listening on 127.0.0.1:" & port.ToString(CultureInfo.InvariantCulture))
+        Console.WriteLine("listening on 127.0.0.1:" & port)
         Console.Out.Flush()
         Do
             Dim client As TcpClient = listener.AcceptTcpClient()
