@@ -227,7 +227,8 @@ Public Class Kommunikationsauspraegung
             End If
         Next
         ' Each load writes to a new random file under TmpFilepath, e.g.
-        ' "h:\tssettings\themenmgmt\RTF_<random>.rtf", so earlier files are not overwritten.
+        ' "h:\tssettings\themenmgmt\RTF_<random>.rtf"; the file of the previous load is deleted.
+        If rtffilename <> "" Then File.Delete(rtffilename)
         rtffilename = Globals.TmpFilepath & "\RTF_" & Path.GetRandomFileName & ".rtf"
         Kommauspraegung.Get_Dokument(rtffilename)
         ShurtfEditor1.Document = rtffilename
@@ -245,11 +246,10 @@ Public Class Kommunikationsauspraegung
     Public Sub Save_Data()
 
         ' Saves description and group assignments from the current check states; the rich text is
-        ' saved only through SaveExtended_Clicked.
+        ' saved only through SaveExtended_Clicked, so its changed flag stays as it is.
         Kommauspraegung.sBeschreibung = txtBeschreibung.Text
         Kommauspraegung.Save_Data()
         Kommauspraegung.save_zuteilung(chklistboxZielgruppe)
-        Kommunikationstext_Changed = False
 
     End Sub
 

@@ -129,10 +129,9 @@ Public Class frmAuspraegungstexte
                 ' keep the document there.
                 FileData = CType(Datensatz(4), Byte())
                 Dim byteCount As Long = UBound(FileData) + 1
-                ' OpenOrCreate does not truncate an existing file; the random name chosen by the
-                ' caller is what keeps old bytes out.
+                ' Create truncates an existing file, so no old bytes stay behind the document.
                 Dim savefile As System.IO.FileStream = _
-                 New System.IO.FileStream(Filename, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+                 New System.IO.FileStream(Filename, IO.FileMode.Create, IO.FileAccess.Write)
 
                 savefile.Write(FileData, 0, byteCount)
                 savefile.Close()
@@ -168,7 +167,7 @@ Public Class frmAuspraegungstexte
         ' ##
         ' show save file dialog and save file
         ' ##
-        SaveFileDialog1.ShowDialog()
+        If SaveFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Sub
         If SaveFileDialog1.FileName = "" Then Exit Sub
 
         sFileName = System.IO.Path.GetExtension(SaveFileDialog1.FileName)

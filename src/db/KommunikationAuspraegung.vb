@@ -334,7 +334,7 @@ Public Class KommunikationAuspraegung
             Buffer = lRow(4)
             i = UBound(Buffer, 1)
 
-            Dim lVar As New IO.FileStream(Filename, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+            Dim lVar As New IO.FileStream(Filename, IO.FileMode.Create, IO.FileAccess.Write)
 
             lVar.Write(Buffer, 0, i)
             lVar.Close()
@@ -387,16 +387,15 @@ Public Class KommunikationAuspraegung
 
         Catch ex As Exception
             'Fehler bei Save
-            FileOpen(1, Filename, OpenMode.Output)
-            FileClose(1)
             Return False
+        Finally
+            lConnection.Close()
         End Try
         lVar = Nothing
         lCmdB = Nothing
         lDs = Nothing
         lDa = Nothing
 
-        lConnection.Close()
         lConnection = Nothing
         Return True
     End Function
@@ -426,20 +425,23 @@ Public Class KommunikationAuspraegung
 
 
         End Try
-        For i As Integer = 0 To cb.Items.Count - 1
+        Try
+            For i As Integer = 0 To cb.Items.Count - 1
 
-            cb.GetItemCheckState(i)
-            lCommand.Parameters.Add(New SqlClient.SqlParameter("@kommunikationauspraegungnr", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, Me.iKommunikationAuspraegungNr))
-            lCommand.Parameters.Add(New SqlClient.SqlParameter("@Zielgruppe", SqlDbType.VarChar, 255, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, cb.GetItemText(cb.Items(i))))
-            ' The checked state goes to the procedure as an integer flag.
-            lCommand.Parameters.Add(New SqlClient.SqlParameter("@checked", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, cb.GetItemChecked(i)))
-            lCommand.Parameters.Add(New SqlClient.SqlParameter("@mutierer", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, Mitarbeiternr))
-            lCommand.ExecuteNonQuery()
-            ' Parameters are cleared after each call so the next item adds a fresh set.
-            lCommand.Parameters.Clear()
-        Next
-        lCommand.Connection.Close()
-        lCommand.Dispose()
+                cb.GetItemCheckState(i)
+                lCommand.Parameters.Add(New SqlClient.SqlParameter("@kommunikationauspraegungnr", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, Me.iKommunikationAuspraegungNr))
+                lCommand.Parameters.Add(New SqlClient.SqlParameter("@Zielgruppe", SqlDbType.VarChar, 255, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, cb.GetItemText(cb.Items(i))))
+                ' The checked state goes to the procedure as an integer flag.
+                lCommand.Parameters.Add(New SqlClient.SqlParameter("@checked", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, cb.GetItemChecked(i)))
+                lCommand.Parameters.Add(New SqlClient.SqlParameter("@mutierer", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, Mitarbeiternr))
+                lCommand.ExecuteNonQuery()
+                ' Parameters are cleared after each call so the next item adds a fresh set.
+                lCommand.Parameters.Clear()
+            Next
+        Finally
+            lCommand.Connection.Close()
+            lCommand.Dispose()
+        End Try
 
     End Function
 

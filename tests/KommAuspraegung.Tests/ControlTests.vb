@@ -76,6 +76,12 @@ Public Class ControlTests
         Assert.Equal(30, panel.ThemaNr)
         Assert.Equal(1, panel.Mitarbeiternr)
         Assert.Equal(TempPath, panel.TempFilePath)
+
+        ' Written into an existing, longer file, the document stands alone in it.
+        Dim datei As String = Path.Combine(TempPath, "export.rtf")
+        File.WriteAllText(datei, New String("x"c, 200))
+        Gespeichert(30).Get_Dokument(datei)
+        Assert.Equal("{\rtf1\ansi Gespeicherter Text\par}", File.ReadAllText(datei))
     End Sub
 
     <Fact>
@@ -113,6 +119,18 @@ Public Class ControlTests
 
         ctl.Save_Data()
         Assert.Contains("Neuer Text für Variante 32", Teil(Of RichTextBox)(Oeffnen(32), "rtbText").Text)
+
+        ' A save that fails leaves the file to be saved as it is.
+        Dim datei As String = Path.Combine(TempPath, "dokument.rtf")
+        File.WriteAllText(datei, "{\rtf1 Nicht gespeichert}")
+        Dim v As KommunikationAuspraegung = Gespeichert(32)
+        ctl.ConnectionString = "data source=127.0.0.1,1;initial catalog=ThemenManagement;user id=sa;password=test"
+        Try
+            Assert.False(v.Save_Dokument(datei))
+        Finally
+            ctl.ConnectionString = Db.ConnectionString
+        End Try
+        Assert.Equal("{\rtf1 Nicht gespeichert}", File.ReadAllText(datei))
     End Sub
 
     <Fact>
@@ -125,6 +143,8 @@ Public Class ControlTests
         ctl.Discard_Changes()
         Assert.False(ctl.Kommunikationstext_Changed)
         editor.Text = "behalten"
+        ' The toolbar save stores description and groups only: the rich text stays unsaved.
+        Klicken(ctl, "ToolStrip1", "ToolStripButton1")
         Assert.True(ctl.Kommunikationstext_Changed)
         ctl.Save_rtfdata()
         Assert.False(ctl.Kommunikationstext_Changed)

@@ -117,6 +117,14 @@ Public Class FormTests
 
         Klicken(form, "tsbtnSaveAs", Function(d) SpeichernUnter(d, Path.Combine(ordner, "texte.rtf")))
         Klicken(form, "tsbtnSaveAs", Function(d) SpeichernUnter(d, Path.Combine(ordner, "texte.txt")))
+        ' Cancel saves nothing, not even to the file name of the last save.
+        Textfeld(form).Text = "Verworfen"
+        Klicken(form, "tsbtnSaveAs",
+            Function(d)
+                If d.Text <> "RTE - Save File" Then Return False
+                d.CancelButton.PerformClick()
+                Return True
+            End Function)
         form.Close()
 
         Dim rtf As String = File.ReadAllText(Path.Combine(ordner, "texte.rtf"))
