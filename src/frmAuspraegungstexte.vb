@@ -34,7 +34,6 @@ Public Class frmAuspraegungstexte
         ' If the query fails, the table comes back empty and only the template is shown.
         dt = Get_Auspraegungen(themanr)
         Dim htmlrtf As New SautinSoft.HtmlToRtf
-        Dim rtfeditinhalt As String = ""
         Dim text2 As String = ""
         Dim doctext As String = ReadFromFile(Application.StartupPath + "\vorlagen\empty.rtf")
         Dim delimitter As String = ReadFromFile(Application.StartupPath + "\vorlagen\delimitter.rtf")
@@ -43,7 +42,7 @@ Public Class frmAuspraegungstexte
             ' A random name per row keeps the temporary files of different variants apart; each is
             ' deleted right after merging.
             rtffilename = Globals.TmpFilepath & "\" & "RTF_" & System.IO.Path.GetRandomFileName() & ".rtf"
-            Get_Dokument(rtffilename, row("Kommunikationauspraegungnr").ToString)
+            Get_Dokument(rtffilename, row("Kommunikationauspraegungnr"))
 
             text2 = ReadFromFile(rtffilename)
 
@@ -57,21 +56,21 @@ Public Class frmAuspraegungstexte
         rtbdoc1.Rtf = doctext
 
     End Sub
-    Public Function ReadFromFile(ByVal fileName As String) As [String]
-        Dim strReturnText As [String] = ""
+    Public Function ReadFromFile(ByVal fileName As String) As String
+        Dim strReturnText As String = ""
 
         Try
             Dim fsReadFile As New System.IO.FileStream(fileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             ' Each byte becomes the character with the same code (0 to 255), so the RTF bytes pass
             ' through without a text encoding. An empty file or any failure yields an empty
             ' string.
-            Dim Inhalt As Byte() = New Byte(CInt(Fix(fsReadFile.Length)) - 1) {}
-            If fsReadFile.Read(Inhalt, 0, Fix(fsReadFile.Length)) > 0 Then
-                Dim strgefurilst As Char() = New Char(fsReadFile.Length - 1) {}
+            Dim Inhalt As Byte() = New Byte(fsReadFile.Length - 1) {}
+            If fsReadFile.Read(Inhalt, 0, fsReadFile.Length) > 0 Then
+                Dim Zeichen As Char() = New Char(fsReadFile.Length - 1) {}
                 For i As Integer = 0 To fsReadFile.Length - 1
-                    strgefurilst(i) = ChrW(Inhalt(i))
+                    Zeichen(i) = ChrW(Inhalt(i))
                 Next
-                strReturnText = New String(strgefurilst)
+                strReturnText = New String(Zeichen)
             End If
             fsReadFile.Close()
             Return strReturnText
