@@ -27,10 +27,10 @@ Partial Class frmAuspraegungstexte
         Me.TSBtnQuit = New System.Windows.Forms.ToolStripButton()
         Me.PnlAll = New System.Windows.Forms.Panel()
         Me.rtbdoc1 = New ExtendedRichTextBox.RichTextBoxPrintCtrl()
-        Me.tsBtnPreview = New System.Windows.Forms.ToolStrip()
+        Me.ToolStrip2 = New System.Windows.Forms.ToolStrip()
         Me.tsbtnSaveAs = New System.Windows.Forms.ToolStripButton()
         Me.tsbtnPageSetup = New System.Windows.Forms.ToolStripButton()
-        Me.tsbtbPreview = New System.Windows.Forms.ToolStripButton()
+        Me.tsbtnPreview = New System.Windows.Forms.ToolStripButton()
         Me.tsbtnprint = New System.Windows.Forms.ToolStripButton()
         Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
         Me.PageSetupDialog1 = New System.Windows.Forms.PageSetupDialog()
@@ -39,7 +39,7 @@ Partial Class frmAuspraegungstexte
         Me.PrintPreviewDialog1 = New System.Windows.Forms.PrintPreviewDialog()
         Me.ToolStrip1.SuspendLayout()
         Me.PnlAll.SuspendLayout()
-        Me.tsBtnPreview.SuspendLayout()
+        Me.ToolStrip2.SuspendLayout()
         Me.SuspendLayout()
         '
         'ToolStrip1
@@ -64,7 +64,7 @@ Partial Class frmAuspraegungstexte
         'PnlAll
         '
         Me.PnlAll.Controls.Add(Me.rtbdoc1)
-        Me.PnlAll.Controls.Add(Me.tsBtnPreview)
+        Me.PnlAll.Controls.Add(Me.ToolStrip2)
         Me.PnlAll.Dock = System.Windows.Forms.DockStyle.Fill
         Me.PnlAll.Location = New System.Drawing.Point(0, 25)
         Me.PnlAll.Name = "PnlAll"
@@ -81,14 +81,14 @@ Partial Class frmAuspraegungstexte
         Me.rtbdoc1.TabIndex = 1
         Me.rtbdoc1.Text = ""
         '
-        'tsBtnPreview
+        'ToolStrip2
         '
-        Me.tsBtnPreview.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tsbtnSaveAs, Me.tsbtnPageSetup, Me.tsbtbPreview, Me.tsbtnprint})
-        Me.tsBtnPreview.Location = New System.Drawing.Point(0, 0)
-        Me.tsBtnPreview.Name = "tsBtnPreview"
-        Me.tsBtnPreview.Size = New System.Drawing.Size(816, 25)
-        Me.tsBtnPreview.TabIndex = 0
-        Me.tsBtnPreview.Text = "ToolStrip2"
+        Me.ToolStrip2.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tsbtnSaveAs, Me.tsbtnPageSetup, Me.tsbtnPreview, Me.tsbtnprint})
+        Me.ToolStrip2.Location = New System.Drawing.Point(0, 0)
+        Me.ToolStrip2.Name = "ToolStrip2"
+        Me.ToolStrip2.Size = New System.Drawing.Size(816, 25)
+        Me.ToolStrip2.TabIndex = 0
+        Me.ToolStrip2.Text = "ToolStrip2"
         '
         'tsbtnSaveAs
         '
@@ -108,14 +108,14 @@ Partial Class frmAuspraegungstexte
         Me.tsbtnPageSetup.Size = New System.Drawing.Size(23, 22)
         Me.tsbtnPageSetup.Text = "Seite einrichten"
         '
-        'tsbtbPreview
+        'tsbtnPreview
         '
-        Me.tsbtbPreview.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
-        Me.tsbtbPreview.Image = CType(resources.GetObject("tsbtbPreview.Image"), System.Drawing.Image)
-        Me.tsbtbPreview.ImageTransparentColor = System.Drawing.Color.Magenta
-        Me.tsbtbPreview.Name = "tsbtbPreview"
-        Me.tsbtbPreview.Size = New System.Drawing.Size(23, 22)
-        Me.tsbtbPreview.Text = "Vorschau"
+        Me.tsbtnPreview.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.tsbtnPreview.Image = CType(resources.GetObject("tsbtnPreview.Image"), System.Drawing.Image)
+        Me.tsbtnPreview.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.tsbtnPreview.Name = "tsbtnPreview"
+        Me.tsbtnPreview.Size = New System.Drawing.Size(23, 22)
+        Me.tsbtnPreview.Text = "Vorschau"
         '
         'tsbtnprint
         '
@@ -154,8 +154,8 @@ Partial Class frmAuspraegungstexte
         Me.ToolStrip1.PerformLayout()
         Me.PnlAll.ResumeLayout(False)
         Me.PnlAll.PerformLayout()
-        Me.tsBtnPreview.ResumeLayout(False)
-        Me.tsBtnPreview.PerformLayout()
+        Me.ToolStrip2.ResumeLayout(False)
+        Me.ToolStrip2.PerformLayout()
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
@@ -164,10 +164,10 @@ Partial Class frmAuspraegungstexte
     Friend WithEvents TSBtnQuit As System.Windows.Forms.ToolStripButton
     Friend WithEvents rtbDoc As ExtendedRichTextBox.RichTextBoxPrintCtrl
     Friend WithEvents PnlAll As System.Windows.Forms.Panel
-    Friend WithEvents tsBtnPreview As System.Windows.Forms.ToolStrip
+    Friend WithEvents ToolStrip2 As System.Windows.Forms.ToolStrip
     Friend WithEvents tsbtnSaveAs As System.Windows.Forms.ToolStripButton
     Friend WithEvents tsbtnPageSetup As System.Windows.Forms.ToolStripButton
-    Friend WithEvents tsbtbPreview As System.Windows.Forms.ToolStripButton
+    Friend WithEvents tsbtnPreview As System.Windows.Forms.ToolStripButton
     Friend WithEvents tsbtnprint As System.Windows.Forms.ToolStripButton
     Friend WithEvents rtbdoc1 As ExtendedRichTextBox.RichTextBoxPrintCtrl
     Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog

@@ -205,7 +205,7 @@ Public Class frmAuspraegungstexte
         PageSetupDialog1.ShowDialog()
     End Sub
 
-    Private Sub tsbtbPreview_Click(sender As System.Object, e As System.EventArgs) Handles tsbtbPreview.Click
+    Private Sub tsbtnPreview_Click(sender As System.Object, e As System.EventArgs) Handles tsbtnPreview.Click
         PrintPreviewDialog1.Document = PrintDocument1
         PrintPreviewDialog1.ShowDialog()
     End Sub

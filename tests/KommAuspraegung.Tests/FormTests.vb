@@ -153,7 +153,7 @@ Public Class FormTests
         ' Preview: once the pages are made, StartPage is capped at the last page.
         Dim seiten As Integer = 0
         Dim quer As Boolean = False
-        Klicken(form, "tsbtbPreview",
+        Klicken(form, "tsbtnPreview",
             Function(d)
                 If Not TypeOf d Is PrintPreviewDialog Then Return False
                 Dim vorschau As PrintPreviewControl = CType(d, PrintPreviewDialog).PrintPreviewControl
