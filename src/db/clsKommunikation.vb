@@ -63,12 +63,12 @@ Public Class clsKommunikation
             m_iRowsAffected = cmdInsertCommand.ExecuteNonQuery()
             ' The output error code can be read only after execution. It is copied back into
             ' m_iErrorCode so the caller can inspect it after the call.
-            m_iErrorCode = New SqlInt32(CInt(CType(cmdInsertCommand.Parameters.Item("@iErrorCode").Value, SqlInt32)))
+            m_iErrorCode = New SqlInt32(CType(cmdInsertCommand.Parameters.Item("@iErrorCode").Value, SqlInt32))
 
             ' Any nonzero code is treated as failure, even if rows were written. This throw is
             ' inside the Try, so the Catch below wraps it again. Callers find the procedure
             ' message in InnerException.
-            If Not m_iErrorCode.Equals(New SqlInt32(0)) Then
+            If Not m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New Exception("Stored Procedure 'pr_Kommunikation_Insert' reported the ErrorCode: " & m_iErrorCode.ToString())
             End If
 
@@ -115,9 +115,9 @@ Public Class clsKommunikation
             End If
 
             m_iRowsAffected = cmdUpdateCommand.ExecuteNonQuery()
-            m_iErrorCode = New SqlInt32(CInt(CType(cmdUpdateCommand.Parameters.Item("@iErrorCode").Value, SqlInt32)))
+            m_iErrorCode = New SqlInt32(CType(cmdUpdateCommand.Parameters.Item("@iErrorCode").Value, SqlInt32))
 
-            If Not m_iErrorCode.Equals(New SqlInt32(0)) Then
+            If Not m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New Exception("Stored Procedure 'pr_Kommunikation_Update' reported the ErrorCode: " & m_iErrorCode.ToString())
             End If
 
@@ -153,9 +153,9 @@ Public Class clsKommunikation
             End If
 
             m_iRowsAffected = cmdDeleteCommand.ExecuteNonQuery()
-            m_iErrorCode = New SqlInt32(CInt(CType(cmdDeleteCommand.Parameters.Item("@iErrorCode").Value, SqlInt32)))
+            m_iErrorCode = New SqlInt32(CType(cmdDeleteCommand.Parameters.Item("@iErrorCode").Value, SqlInt32))
 
-            If Not m_iErrorCode.Equals(New SqlInt32(0)) Then
+            If Not m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New Exception("Stored Procedure 'pr_Kommunikation_Delete' reported the ErrorCode: " & m_iErrorCode.ToString())
             End If
 
@@ -201,9 +201,9 @@ Public Class clsKommunikation
             adSelectOneAdapter.Fill(dt)
             ' Output parameters are filled only after the result reader is closed. Fill closes it
             ' before returning, so the error code is read here and not earlier.
-            m_iErrorCode = New SqlInt32(CInt(CType(cmdSelectOneCommand.Parameters.Item("@iErrorCode").Value, SqlInt32)))
+            m_iErrorCode = New SqlInt32(CType(cmdSelectOneCommand.Parameters.Item("@iErrorCode").Value, SqlInt32))
 
-            If Not m_iErrorCode.Equals(New SqlInt32(0)) Then
+            If Not m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New Exception("Stored Procedure 'pr_Kommunikation_SelectOne' reported the ErrorCode: " & m_iErrorCode.ToString())
             End If
 
@@ -298,9 +298,9 @@ Public Class clsKommunikation
             ' The whole result set is loaded into memory. This method does not change the record
             ' fields.
             adSelectAllAdapter.Fill(dt)
-            m_iErrorCode = New SqlInt32(CInt(CType(cmdSelectAllCommand.Parameters.Item("@iErrorCode").Value, SqlInt32)))
+            m_iErrorCode = New SqlInt32(CType(cmdSelectAllCommand.Parameters.Item("@iErrorCode").Value, SqlInt32))
 
-            If Not m_iErrorCode.Equals(New SqlInt32(0)) Then
+            If Not m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New Exception("Stored Procedure 'pr_Kommunikation_SelectAll' reported the ErrorCode: " & m_iErrorCode.ToString())
             End If
 

@@ -78,7 +78,7 @@ Public Class clsKommunikationAuspraegung_Zielgruppe
 
             ' Any nonzero code becomes an exception. The catch below wraps it, so callers see it
             ' as the inner exception, and this method only ever returns True.
-            If m_iErrorCode.Equals(New SqlInt32(0)) = False Then
+            If m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) = False Then
                 Throw New Exception("Stored Procedure 'pr_KommunikationAuspraegung_Zielgruppe_Insert' reported the ErrorCode: " + m_iErrorCode.ToString)
             Else
                 Return True
@@ -128,7 +128,7 @@ Public Class clsKommunikationAuspraegung_Zielgruppe
             m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters.Item("@iErrorCode").Value, SqlInt32))
 
 
-            If m_iErrorCode.Equals(New SqlInt32(0)) = False Then
+            If m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) = False Then
                 Throw New Exception("Stored Procedure 'pr_KommunikationAuspraegung_Zielgruppe_Update' reported the ErrorCode: " + m_iErrorCode.ToString)
             Else
                 Return True
@@ -169,7 +169,7 @@ Public Class clsKommunikationAuspraegung_Zielgruppe
             m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters.Item("@iErrorCode").Value, SqlInt32))
 
 
-            If m_iErrorCode.Equals(New SqlInt32(0)) = False Then
+            If m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) = False Then
                 Throw New Exception("Stored Procedure 'pr_KommunikationAuspraegung_Zielgruppe_Delete' reported the ErrorCode: " + m_iErrorCode.ToString)
             Else
                 Return True
@@ -217,7 +217,7 @@ Public Class clsKommunikationAuspraegung_Zielgruppe
             m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters.Item("@iErrorCode").Value, SqlInt32))
 
 
-            If m_iErrorCode.Equals(New SqlInt32(0)) = False Then
+            If m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) = False Then
                 Throw New Exception("Stored Procedure 'pr_KommunikationAuspraegung_Zielgruppe_SelectOne' reported the ErrorCode: " + m_iErrorCode.ToString)
             Else
                 ' If no row matches, the fields keep their previous values and an empty table is
@@ -277,7 +277,7 @@ Public Class clsKommunikationAuspraegung_Zielgruppe
             m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters.Item("@iErrorCode").Value, SqlInt32))
 
 
-            If m_iErrorCode.Equals(New SqlInt32(0)) = False Then
+            If m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) = False Then
                 Throw New Exception("Stored Procedure 'pr_KommunikationAuspraegung_Zielgruppe_SelectAll' reported the ErrorCode: " + m_iErrorCode.ToString)
             Else
                 Return dtReturn

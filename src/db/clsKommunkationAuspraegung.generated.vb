@@ -89,7 +89,7 @@ Public Class clsKommunkationAuspraegung
 			' Any code other than 0 is treated as a failure, even if rows were affected.
 			Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
 
-			If Not (Me.m_iErrorCode.Equals(New SqlInt32(0))) Then
+			If Not (Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk))) Then
       		Throw New Exception("Stored Procedure 'pr_KommunkationAuspraegung_Insert' reported the ErrorCode: " & m_iErrorCode.ToString)
 			End If
 
@@ -151,7 +151,7 @@ Public Class clsKommunkationAuspraegung
 			m_iRowsAffected = cmdToExecute.ExecuteNonQuery()
 			Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
 
-			If Not (Me.m_iErrorCode.Equals(New SqlInt32(0))) Then
+			If Not (Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk))) Then
       		Throw New Exception("Stored Procedure 'pr_KommunkationAuspraegung_Update' reported the ErrorCode: " & m_iErrorCode.ToString)
 			End If
 
@@ -193,7 +193,7 @@ Public Class clsKommunkationAuspraegung
 			m_iRowsAffected = cmdToExecute.ExecuteNonQuery()
 			Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
 
-			If Not (Me.m_iErrorCode.Equals(New SqlInt32(0))) Then
+			If Not (Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk))) Then
       		Throw New Exception("Stored Procedure 'pr_KommunkationAuspraegung_Delete' reported the ErrorCode: " & m_iErrorCode.ToString)
 			End If
 
@@ -238,7 +238,7 @@ Public Class clsKommunkationAuspraegung
 			' reader.
 			Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
 
-			If Not (Me.m_iErrorCode.Equals(New SqlInt32(0))) Then
+			If Not (Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk))) Then
       		Throw New Exception("Stored Procedure 'pr_KommunkationAuspraegung_SelectOne' reported the ErrorCode: " & m_iErrorCode.ToString)
 			End If
 
@@ -337,7 +337,7 @@ Public Class clsKommunkationAuspraegung
 			adapter.Fill(toReturn)
 			Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
 
-			If Not (Me.m_iErrorCode.Equals(New SqlInt32(0))) Then
+			If Not (Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk))) Then
       		Throw New Exception("Stored Procedure 'pr_KommunkationAuspraegung_SelectAll' reported the ErrorCode: " & m_iErrorCode.ToString)
 			End If
 

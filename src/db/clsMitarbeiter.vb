@@ -39,7 +39,7 @@ Public Class clsMitarbeiter
             adapter.Fill(toReturn)
             Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
 
-            If Not (Me.m_iErrorCode.Equals(New SqlInt32(0))) Then
+            If Not (Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk))) Then
                 Throw New Exception("Stored Procedure 'pr_Mitarbeiter_SelectOne' reported the ErrorCode: " & m_iErrorCode.ToString)
             End If
 

@@ -70,11 +70,11 @@ Public Class clsZielgruppe
             ' The code is read only after ExecuteNonQuery returns, when output values have
             ' arrived. A NULL or missing code makes this conversion throw, so the call then fails
             ' like any other error.
-            Me.m_iErrorCode = New SqlInt32(CInt(CType(cmdToExecute.Parameters("@iErrorCode").Value(), SqlInt32)))
+            Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
             ' Zero is the only success value; any other code, positive or negative, raises. The
             ' row count in m_iRowsAffected is not checked, so a call that touched no rows still
             ' returns True.
-            If Not Me.m_iErrorCode.Equals(New SqlInt32(0)) Then
+            If Not Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New System.Exception("Stored Procedure 'pr_Zielgruppe_Insert' reported the ErrorCode: " + Me.m_iErrorCode.ToString())
             Else
                 'ok, no errors reported.
@@ -131,8 +131,8 @@ Public Class clsZielgruppe
 
             'Execute query.
             Me.m_iRowsAffected = cmdToExecute.ExecuteNonQuery()
-            Me.m_iErrorCode = New SqlInt32(CInt(CType(cmdToExecute.Parameters("@iErrorCode").Value(), SqlInt32)))
-            If Not Me.m_iErrorCode.Equals(New SqlInt32(0)) Then
+            Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
+            If Not Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New System.Exception("Stored Procedure 'pr_Zielgruppe_Update' reported the ErrorCode: " + Me.m_iErrorCode.ToString())
             Else
                 'ok, no errors reported.
@@ -176,8 +176,8 @@ Public Class clsZielgruppe
 
             'Execute query.
             Me.m_iRowsAffected = cmdToExecute.ExecuteNonQuery()
-            Me.m_iErrorCode = New SqlInt32(CInt(CType(cmdToExecute.Parameters("@iErrorCode").Value(), SqlInt32)))
-            If Not Me.m_iErrorCode.Equals(New SqlInt32(0)) Then
+            Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
+            If Not Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New System.Exception("Stored Procedure 'pr_Zielgruppe_Delete' reported the ErrorCode: " + Me.m_iErrorCode.ToString())
             Else
                 'ok, no errors reported.
@@ -230,9 +230,9 @@ Public Class clsZielgruppe
             _Adapter.Fill(_Result)
             ' Output parameters are filled only after the result set has been read to the end, so
             ' the code must be read after Fill and not before.
-            Me.m_iErrorCode = New SqlInt32(CInt(CType(cmdToExecute.Parameters("@iErrorCode").Value(), SqlInt32)))
+            Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
 
-            If Not Me.m_iErrorCode.Equals(New SqlInt32(0)) Then
+            If Not Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New System.Exception("Stored Procedure 'pr_Zielgruppe_SelectOne' reported the ErrorCode: " + Me.m_iErrorCode.ToString())
             Else
                 'ok, no errors reported.
@@ -330,9 +330,9 @@ Public Class clsZielgruppe
 
             'Execute query.
             _Adapter.Fill(_Result)
-            Me.m_iErrorCode = New SqlInt32(CInt(CType(cmdToExecute.Parameters("@iErrorCode").Value(), SqlInt32)))
+            Me.m_iErrorCode = New SqlInt32(CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32))
 
-            If Not Me.m_iErrorCode.Equals(New SqlInt32(0)) Then
+            If Not Me.m_iErrorCode.Equals(New SqlInt32(LLBLError.AllOk)) Then
                 Throw New System.Exception("Stored Procedure 'pr_Zielgruppe_SelectAll' reported the ErrorCode: " + Me.m_iErrorCode.ToString())
             Else
                 'ok, no errors reported.
