@@ -429,11 +429,11 @@ Public Class KommunikationAuspraegung
             For i As Integer = 0 To cb.Items.Count - 1
 
                 cb.GetItemCheckState(i)
-                lCommand.Parameters.Add(New SqlClient.SqlParameter("@kommunikationauspraegungnr", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, Me.iKommunikationAuspraegungNr))
-                lCommand.Parameters.Add(New SqlClient.SqlParameter("@Zielgruppe", SqlDbType.VarChar, 255, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, cb.GetItemText(cb.Items(i))))
+                lCommand.Parameters.Add(New SqlClient.SqlParameter("@kommunikationauspraegungnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 0, 0, "", DataRowVersion.Proposed, Me.iKommunikationAuspraegungNr))
+                lCommand.Parameters.Add(New SqlClient.SqlParameter("@Zielgruppe", SqlDbType.VarChar, 255, ParameterDirection.Input, True, 0, 0, "", DataRowVersion.Proposed, cb.GetItemText(cb.Items(i))))
                 ' The checked state goes to the procedure as an integer flag.
-                lCommand.Parameters.Add(New SqlClient.SqlParameter("@checked", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, cb.GetItemChecked(i)))
-                lCommand.Parameters.Add(New SqlClient.SqlParameter("@mutierer", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", DataRowVersion.Proposed, Mitarbeiternr))
+                lCommand.Parameters.Add(New SqlClient.SqlParameter("@checked", SqlDbType.Int, 4, ParameterDirection.Input, True, 0, 0, "", DataRowVersion.Proposed, cb.GetItemChecked(i)))
+                lCommand.Parameters.Add(New SqlClient.SqlParameter("@mutierer", SqlDbType.Int, 4, ParameterDirection.Input, True, 0, 0, "", DataRowVersion.Proposed, Mitarbeiternr))
                 lCommand.ExecuteNonQuery()
                 ' Parameters are cleared after each call so the next item adds a fresh set.
                 lCommand.Parameters.Clear()

@@ -30,19 +30,19 @@ Public Class clsKommunikation
         Try
             ' The key is sent on insert, so the caller supplies KommunikationNr and the shown code
             ' does not generate it.
-            cmdInsertCommand.Parameters.Add(New SqlParameter("@iKommunikationNr", SqlDbType.Int, 4, ParameterDirection.Input, False, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iKommunikationNr))
-            cmdInsertCommand.Parameters.Add(New SqlParameter("@iThemaNr", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iThemaNr))
+            cmdInsertCommand.Parameters.Add(New SqlParameter("@iKommunikationNr", SqlDbType.Int, 4, ParameterDirection.Input, False, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iKommunikationNr))
+            cmdInsertCommand.Parameters.Add(New SqlParameter("@iThemaNr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iThemaNr))
             ' VarChar with size 255: longer input is cut to 255 characters. Characters outside the
             ' database code page may not survive, unlike with NVarChar.
-            cmdInsertCommand.Parameters.Add(New SqlParameter("@sBezeichnung", SqlDbType.VarChar, 255, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_sBezeichnung))
-            cmdInsertCommand.Parameters.Add(New SqlParameter("@baktiv", SqlDbType.Bit, 1, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_bAktiv))
+            cmdInsertCommand.Parameters.Add(New SqlParameter("@sBezeichnung", SqlDbType.VarChar, 255, ParameterDirection.Input, True, 0, 0, "", System.Data.DataRowVersion.Proposed, m_sBezeichnung))
+            cmdInsertCommand.Parameters.Add(New SqlParameter("@baktiv", SqlDbType.Bit, 1, ParameterDirection.Input, True, 0, 0, "", System.Data.DataRowVersion.Proposed, m_bAktiv))
             ' SqlDateTime accepts only the SQL datetime range, from 1753-01-01. Earlier dates fail
             ' when the field is assigned, before this call runs.
-            cmdInsertCommand.Parameters.Add(New SqlParameter("@daerstellt_am", SqlDbType.DateTime, 8, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_daErstellt_am))
-            cmdInsertCommand.Parameters.Add(New SqlParameter("@damutiert_am", SqlDbType.DateTime, 8, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_daMutiert_am))
-            cmdInsertCommand.Parameters.Add(New SqlParameter("@imutierer", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iMutierer))
+            cmdInsertCommand.Parameters.Add(New SqlParameter("@daerstellt_am", SqlDbType.DateTime, 8, ParameterDirection.Input, True, 0, 0, "", System.Data.DataRowVersion.Proposed, m_daErstellt_am))
+            cmdInsertCommand.Parameters.Add(New SqlParameter("@damutiert_am", SqlDbType.DateTime, 8, ParameterDirection.Input, True, 0, 0, "", System.Data.DataRowVersion.Proposed, m_daMutiert_am))
+            cmdInsertCommand.Parameters.Add(New SqlParameter("@imutierer", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iMutierer))
             ' The initial value of an output parameter is not sent. Only its type matters here.
-            cmdInsertCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
+            cmdInsertCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
 
             ' A connection created locally is opened and closed within this single call. A
             ' provider-supplied connection is expected to be open already and is left open for the
@@ -97,14 +97,14 @@ Public Class clsKommunikation
         cmdUpdateCommand.Connection = m_scoMainConnection
 
         Try
-            cmdUpdateCommand.Parameters.Add(New SqlParameter("@iKommunikationNr", SqlDbType.Int, 4, ParameterDirection.Input, False, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iKommunikationNr))
-            cmdUpdateCommand.Parameters.Add(New SqlParameter("@iThemaNr", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iThemaNr))
-            cmdUpdateCommand.Parameters.Add(New SqlParameter("@sBezeichnung", SqlDbType.VarChar, 255, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_sBezeichnung))
-            cmdUpdateCommand.Parameters.Add(New SqlParameter("@baktiv", SqlDbType.Bit, 1, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_bAktiv))
-            cmdUpdateCommand.Parameters.Add(New SqlParameter("@daerstellt_am", SqlDbType.DateTime, 8, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_daErstellt_am))
-            cmdUpdateCommand.Parameters.Add(New SqlParameter("@damutiert_am", SqlDbType.DateTime, 8, ParameterDirection.Input, True, CType(0, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_daMutiert_am))
-            cmdUpdateCommand.Parameters.Add(New SqlParameter("@imutierer", SqlDbType.Int, 4, ParameterDirection.Input, True, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iMutierer))
-            cmdUpdateCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
+            cmdUpdateCommand.Parameters.Add(New SqlParameter("@iKommunikationNr", SqlDbType.Int, 4, ParameterDirection.Input, False, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iKommunikationNr))
+            cmdUpdateCommand.Parameters.Add(New SqlParameter("@iThemaNr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iThemaNr))
+            cmdUpdateCommand.Parameters.Add(New SqlParameter("@sBezeichnung", SqlDbType.VarChar, 255, ParameterDirection.Input, True, 0, 0, "", System.Data.DataRowVersion.Proposed, m_sBezeichnung))
+            cmdUpdateCommand.Parameters.Add(New SqlParameter("@baktiv", SqlDbType.Bit, 1, ParameterDirection.Input, True, 0, 0, "", System.Data.DataRowVersion.Proposed, m_bAktiv))
+            cmdUpdateCommand.Parameters.Add(New SqlParameter("@daerstellt_am", SqlDbType.DateTime, 8, ParameterDirection.Input, True, 0, 0, "", System.Data.DataRowVersion.Proposed, m_daErstellt_am))
+            cmdUpdateCommand.Parameters.Add(New SqlParameter("@damutiert_am", SqlDbType.DateTime, 8, ParameterDirection.Input, True, 0, 0, "", System.Data.DataRowVersion.Proposed, m_daMutiert_am))
+            cmdUpdateCommand.Parameters.Add(New SqlParameter("@imutierer", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iMutierer))
+            cmdUpdateCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
 
             If m_bMainConnectionIsCreatedLocal Then
                 m_scoMainConnection.Open()
@@ -141,8 +141,8 @@ Public Class clsKommunikation
         cmdDeleteCommand.Connection = m_scoMainConnection
 
         Try
-            cmdDeleteCommand.Parameters.Add(New SqlParameter("@iKommunikationNr", SqlDbType.Int, 4, ParameterDirection.Input, False, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iKommunikationNr))
-            cmdDeleteCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
+            cmdDeleteCommand.Parameters.Add(New SqlParameter("@iKommunikationNr", SqlDbType.Int, 4, ParameterDirection.Input, False, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iKommunikationNr))
+            cmdDeleteCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
 
             If m_bMainConnectionIsCreatedLocal Then
                 m_scoMainConnection.Open()
@@ -187,8 +187,8 @@ Public Class clsKommunikation
         cmdSelectOneCommand.Connection = m_scoMainConnection
 
         Try
-            cmdSelectOneCommand.Parameters.Add(New SqlParameter("@iKommunikationNr", SqlDbType.Int, 4, ParameterDirection.Input, False, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iKommunikationNr))
-            cmdSelectOneCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
+            cmdSelectOneCommand.Parameters.Add(New SqlParameter("@iKommunikationNr", SqlDbType.Int, 4, ParameterDirection.Input, False, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iKommunikationNr))
+            cmdSelectOneCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
 
             If m_bMainConnectionIsCreatedLocal Then
                 m_scoMainConnection.Open()
@@ -285,7 +285,7 @@ Public Class clsKommunikation
         cmdSelectAllCommand.Connection = m_scoMainConnection
 
         Try
-            cmdSelectAllCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
+            cmdSelectAllCommand.Parameters.Add(New SqlParameter("@iErrorCode", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", System.Data.DataRowVersion.Proposed, m_iErrorCode))
 
             If m_bMainConnectionIsCreatedLocal Then
                 m_scoMainConnection.Open()
