@@ -31,11 +31,6 @@ Public Class KommunikationAuspraegung
     Private mMutierer As String
     Sub Dispose()
         MyBase.Dispose()
-        Try
-
-        Catch ex As Exception
-
-        End Try
     End Sub
 
     ''' <summary>
@@ -70,11 +65,6 @@ Public Class KommunikationAuspraegung
         conn.OpenConnection()
         daten = Me.SelectOne
         conn.CloseConnection(True)
-        Try
-
-        Catch ex As Exception
-
-        End Try
         MutiererText = Get_Mutierer(Me.iMutierer.Value)
         Get_Zielgruppen()
     End Function
@@ -428,7 +418,6 @@ Public Class KommunikationAuspraegung
         Try
             For i As Integer = 0 To cb.Items.Count - 1
 
-                cb.GetItemCheckState(i)
                 lCommand.Parameters.Add(New SqlClient.SqlParameter("@kommunikationauspraegungnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 0, 0, "", DataRowVersion.Proposed, Me.iKommunikationAuspraegungNr))
                 lCommand.Parameters.Add(New SqlClient.SqlParameter("@Zielgruppe", SqlDbType.VarChar, 255, ParameterDirection.Input, True, 0, 0, "", DataRowVersion.Proposed, cb.GetItemText(cb.Items(i))))
                 ' The checked state goes to the procedure as an integer flag.
@@ -446,14 +435,12 @@ Public Class KommunikationAuspraegung
     End Function
 
     Public Function Save_freitext(ByVal themaentwicklungnr As Integer, ByVal text As String, ByVal TYPE As Integer, ByVal themanr As Integer)
-        Dim lDaten As New DataTable
         ' Text over 4096 characters is cut to its first 4095 before it goes to the 4096-wide @text
         ' parameter.
         If text.Length > 4096 Then
             text = text.Substring(0, 4095)
         End If
         Dim lConnection As New SqlClient.SqlConnection
-        lDaten.Rows.Clear()
         Dim MyCommand As New SqlClient.SqlCommand
         MyCommand.CommandText = "sp_update_freitext"
         MyCommand.Parameters.Add("@Keyvalue", SqlDbType.Int, 4)
