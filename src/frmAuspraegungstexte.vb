@@ -1,27 +1,27 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' Gathers every variant document of one topic into a single viewer and offers save, page setup,
-''' preview and print for the merged text.
+''' Gathers every variant document of one communication into a single viewer and offers save,
+''' page setup, preview and print for the merged text.
 ''' </summary>
 Public Class frmAuspraegungstexte
-    Dim themanr As Integer = 0
+    Dim kommunikationnr As Integer = 0
     Dim rtffilename As String = ""
     Public Sub New()
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
     End Sub
     ''' <summary>
-    ''' The topic number selects the variants to merge; the parameterless constructor leaves it at
-    ''' 0.
+    ''' The communication number selects the variants to merge; the parameterless constructor
+    ''' leaves it at 0.
     ''' </summary>
-    Public Sub New(themanr As Integer)
+    Public Sub New(kommunikationnr As Integer)
 
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        Me.themanr = themanr
+        Me.kommunikationnr = kommunikationnr
     End Sub
     Private Sub frmAuspraegungstexte_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
 
@@ -32,7 +32,7 @@ Public Class frmAuspraegungstexte
         Dim dt As New DataTable
 
         ' If the query fails, the table comes back empty and only the template is shown.
-        dt = Get_Auspraegungen(themanr)
+        dt = Get_Auspraegungen(kommunikationnr)
         Dim htmlrtf As New SautinSoft.HtmlToRtf
         Dim text2 As String = ""
         Dim doctext As String = ReadFromFile(Application.StartupPath + "\vorlagen\empty.rtf")
@@ -154,7 +154,7 @@ Public Class frmAuspraegungstexte
 
     Private Sub tsbtnSaveAs_Click(sender As System.Object, e As System.EventArgs) Handles tsbtnSaveAs.Click
 
-        Dim sFileName As String
+        Dim sExtension As String
         ' ##
         ' define app specific settings for save file dialog
         ' ##
@@ -169,11 +169,11 @@ Public Class frmAuspraegungstexte
         If SaveFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Sub
         If SaveFileDialog1.FileName = "" Then Exit Sub
 
-        sFileName = System.IO.Path.GetExtension(SaveFileDialog1.FileName)
-        sFileName = sFileName.ToUpper()
+        sExtension = System.IO.Path.GetExtension(SaveFileDialog1.FileName)
+        sExtension = sExtension.ToUpper()
         ' The extension is compared in upper case. Anything other than .rtf, including .htm, is
         ' saved as plain text.
-        Select Case sFileName
+        Select Case sExtension
             Case ".RTF"
                 rtbDoc1.SaveFile(SaveFileDialog1.FileName, RichTextBoxStreamType.RichText)
             Case Else
