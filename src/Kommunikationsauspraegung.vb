@@ -281,18 +281,18 @@ Public Class Kommunikationsauspraegung
     End Sub
 
     Public Function Change_Description() As String
-        Dim Thema As String
+        Dim Bezeichnung As String
 
 
         ' InputBox returns an empty string on Cancel, so Cancel and empty input both leave the
         ' name unchanged and return "".
-        Thema = InputBox("Neue Bezeichnung", "Neue Bezeichnung")
+        Bezeichnung = InputBox("Neue Bezeichnung", "Neue Bezeichnung")
 
-        If Thema <> "" Then
+        If Bezeichnung <> "" Then
 
-            Kommauspraegung.sBezeichnung = Thema
+            Kommauspraegung.sBezeichnung = Bezeichnung
             Kommauspraegung.Save_Data()
-            Return Thema
+            Return Bezeichnung
 
         Else
             Return ""

@@ -324,11 +324,11 @@ Public Class KommunikationAuspraegung
             Buffer = lRow(4)
             i = UBound(Buffer, 1)
 
-            Dim lVar As New IO.FileStream(Filename, IO.FileMode.Create, IO.FileAccess.Write)
+            Dim lFile As New IO.FileStream(Filename, IO.FileMode.Create, IO.FileAccess.Write)
 
-            lVar.Write(Buffer, 0, i)
-            lVar.Close()
-            lVar = Nothing
+            lFile.Write(Buffer, 0, i)
+            lFile.Close()
+            lFile = Nothing
         Catch ex As Exception
             Return ""
         Finally
@@ -356,10 +356,10 @@ Public Class KommunikationAuspraegung
         Dim lDs As New DataSet
         ' The file is read before the database is opened; an error while reading is not caught
         ' here.
-        Dim lVar As New IO.FileStream(Filename, IO.FileMode.OpenOrCreate, IO.FileAccess.Read)
-        Dim lbuffer(lVar.Length) As Byte
-        lVar.Read(lbuffer, 0, lVar.Length)
-        lVar.Close()
+        Dim lFile As New IO.FileStream(Filename, IO.FileMode.OpenOrCreate, IO.FileAccess.Read)
+        Dim lbuffer(lFile.Length) As Byte
+        lFile.Read(lbuffer, 0, lFile.Length)
+        lFile.Close()
         'OpenFile of selectedfile
         Try
             lConnection.ConnectionString = sConnectionString
@@ -381,7 +381,7 @@ Public Class KommunikationAuspraegung
         Finally
             lConnection.Close()
         End Try
-        lVar = Nothing
+        lFile = Nothing
         lCmdB = Nothing
         lDs = Nothing
         lDa = Nothing
@@ -434,7 +434,7 @@ Public Class KommunikationAuspraegung
 
     End Function
 
-    Public Function Save_freitext(ByVal themaentwicklungnr As Integer, ByVal text As String, ByVal TYPE As Integer, ByVal themanr As Integer)
+    Public Function Save_freitext(ByVal keyvalue As Integer, ByVal text As String, ByVal TYPE As Integer, ByVal themanr As Integer)
         ' Text over 4096 characters is cut to its first 4095 before it goes to the 4096-wide @text
         ' parameter.
         If text.Length > 4096 Then
@@ -444,7 +444,7 @@ Public Class KommunikationAuspraegung
         Dim MyCommand As New SqlClient.SqlCommand
         MyCommand.CommandText = "sp_update_freitext"
         MyCommand.Parameters.Add("@Keyvalue", SqlDbType.Int, 4)
-        MyCommand.Parameters(0).Value = themaentwicklungnr
+        MyCommand.Parameters(0).Value = keyvalue
 
         MyCommand.Parameters.Add("@text", SqlDbType.VarChar, 4096)
         MyCommand.Parameters(1).Value = text
